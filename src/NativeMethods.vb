@@ -6,6 +6,9 @@ Imports System.Runtime.InteropServices
 ''' </summary>
 Friend Module NativeMethods
 
+    ''' <summary>
+    ''' Index that makes GetWindowLong and SetWindowLong read or write the window style bits.
+    ''' </summary>
     Public Const GWL_STYLE As Integer = -16
     Public Const WS_CHILD As Integer = &H40000000
     Public Const WS_VISIBLE As Integer = &H10000000
@@ -16,6 +19,10 @@ Friend Module NativeMethods
     Public Const WS_POPUP As Integer = &H80000000
 
 
+    ''' <summary>
+    ''' Field order and 32-bit types match the Win32 RECT that GetClientRect fills by position. In
+    ''' the client rectangle, Left and Top are 0.
+    ''' </summary>
     <StructLayout(LayoutKind.Sequential)>
     Public Structure RECT
         Public Left As Integer, Top As Integer, Right As Integer, Bottom As Integer
