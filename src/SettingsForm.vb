@@ -172,6 +172,20 @@ Public Class SettingsForm
         ' The status bar and the main form colour have no refresher, so they are set here.
         subApplyExtraChanges()
     End Sub
+    ''' <summary>
+    ''' OK keeps the edits in the settings file; any other way out puts back the values the dialog
+    ''' opened with, on the running saver too.
+    ''' </summary>
+    Protected Overrides Sub OnFormClosed(ByVal e As FormClosedEventArgs)
+        If Me.DialogResult = DialogResult.OK Then
+            settings.Save()
+        Else
+            settings.CopyFrom(original)
+            applyChanges()
+            subApplyExtraChanges()
+        End If
+        MyBase.OnFormClosed(e)
+    End Sub
     Private Sub subApplyExtraChanges()
         Me.Controls(msStatusBarName).BackColor = settings.StatusBarColour
         If moMainForm IsNot Nothing Then
