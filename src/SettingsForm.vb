@@ -90,13 +90,13 @@ Public Class SettingsForm
     ''' Unlike the other settings, this colour is saved at once. Defaults resets it without saving.
     ''' </summary>
     Private Sub oStatusStripLabel_Click()
-        With New ColorDialog With {.Color = settings.StatusBarColour, .FullOpen = True}
-            If .ShowDialog() = DialogResult.OK Then
-                Me.Controls(msStatusBarName).BackColor = .Color
-                settings.StatusBarColour = .Color
+        Using dialog As New ColorDialog With {.Color = settings.StatusBarColour, .FullOpen = True}
+            If dialog.ShowDialog() = DialogResult.OK Then
+                Me.Controls(msStatusBarName).BackColor = dialog.Color
+                settings.StatusBarColour = dialog.Color
                 settings.Save()
             End If
-        End With
+        End Using
     End Sub
     Private Sub AddSlider(ByVal caption As String, ByVal min As Single, ByVal max As Single, ByVal scale As Integer, ByVal getter As Func(Of Single), ByVal setter As Action(Of Single), ByVal format As String)
         ' TrackBar holds only integers, so the range is multiplied by scale. Ring Speed 0 to 3 at
