@@ -322,9 +322,9 @@ Public Class Form1
         'The sphere is lit from the same direction as the cubes, under an ambient
         'floor, with a checker pattern that turns with it and a specular highlight.
         Dim r As Single = settings.BallRadius
-        ' Perspective silhouette radius of a sphere at distance D, with 2250000 = BallDepth²; r
+        ' Perspective silhouette radius of a sphere at distance BallDepth; r
         ' 200 and focal 972 give about 130.8. Requires r < BallDepth.
-        Dim projected As Single = r * focal / CSng(Math.Sqrt(2250000.0F - r * r))
+        Dim projected As Single = r * focal / CSng(Math.Sqrt(BallDepth * BallDepth - r * r))
         ' Four extra pixels leave room for the feathered edge.
         Dim size As Integer = CInt(Math.Ceiling(projected * 2.0F)) + 4
         Dim tilt As Single = CSng(settings.OrbitTiltDeg * Math.PI / 180)
