@@ -337,8 +337,8 @@ Public Class Form1
             BuildBallCache(size, projected, tilt, cx - left, cy - top)
             ballCacheKey = key
         End If
-        ' Longitude tiles span π / BallTilesPole, so a full turn holds 16 of them.
-        Dim bandSlant As Single = CSng(Math.PI / BallTilesPole)
+        ' A full turn holds BallTilesAround longitude tiles.
+        Dim tileLon As Single = CSng(Math.PI * 2 / BallTilesAround)
         Dim c As Color = settings.BallColour
         For i = 0 To ballBuffer.Length - 1
             Dim coverage As Single = ballCoverage(i)
@@ -348,7 +348,7 @@ Public Class Form1
             End If
             ' Subtracting ballAngle turns the checker without rebuilding the cache; Floor keeps
             ' negative longitudes in consistent tiles.
-            Dim tile As Integer = CInt(Math.Floor((ballLon(i) - ballAngle) / bandSlant))
+            Dim tile As Integer = CInt(Math.Floor((ballLon(i) - ballAngle) / tileLon))
             ' "And 1" tests parity correctly for negative tile numbers too.
             Dim tileShade As Single = ballLight(i) * If(((tile + ballLatBand(i)) And 1) = 0, 1.0F, BallCheckerShade)
             Dim shine As Single = ballSpec(i) * 255.0F
