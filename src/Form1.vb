@@ -220,9 +220,9 @@ Public Class Form1
     Private Shared Function HueToColour(hue As Single) As Color
         ' Splits the hue into six 60° sectors; hue 90 gives 1.5, sector 1, scaled 128, so the
         ' colour is (128, 255, 0).
-        Dim chroma As Single = (hue Mod 360.0F) / 60.0F
-        Dim scaled As Integer = CInt((1.0F - Math.Abs(chroma Mod 2 - 1)) * 255)
-        Select Case CInt(Math.Floor(chroma))
+        Dim sectorPosition As Single = (hue Mod 360.0F) / 60.0F
+        Dim scaled As Integer = CInt((1.0F - Math.Abs(sectorPosition Mod 2 - 1)) * 255)
+        Select Case CInt(Math.Floor(sectorPosition))
             Case 0 : Return Color.FromArgb(255, scaled, 0)
             Case 1 : Return Color.FromArgb(scaled, 255, 0)
             Case 2 : Return Color.FromArgb(0, 255, scaled)
