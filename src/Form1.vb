@@ -443,8 +443,8 @@ Public Class Form1
         Dim nearDepth As Single = BallDepth - MaxOrbitRadius
         Dim farDepth As Single = BallDepth + MaxOrbitRadius
         ' A cube at the sphere's depth gets 1 - 0.65 × 0.5 = 0.675.
-        Dim distance As Single = 1 - (1.0F - FarBrightness) * (c.Z - nearDepth) / (farDepth - nearDepth)
-        distance = Math.Max(0.0F, Math.Min(1.0F, distance))
+        Dim depthBrightness As Single = 1 - (1.0F - FarBrightness) * (c.Z - nearDepth) / (farDepth - nearDepth)
+        depthBrightness = Math.Max(0.0F, Math.Min(1.0F, depthBrightness))
         For fi As Integer = 0 To 5
             Dim n = Rotate(FaceNormals(fi, 0), FaceNormals(fi, 1), FaceNormals(fi, 2), sx, cxr, sy, cyr)
             Dim fcx As Single = c.X + n.X * half
@@ -455,7 +455,7 @@ Public Class Form1
             Dim facing As Single = n.X * fcx + n.Y * fcy + n.Z * fcz
             If facing >= 0 Then Continue For
             Dim lambert As Single = Math.Max(0.0F, n.X * LightDir(0) + n.Y * LightDir(1) + n.Z * LightDir(2))
-            Dim brightness As Single = (Ambient + (1.0F - Ambient) * lambert) * distance
+            Dim brightness As Single = (Ambient + (1.0F - Ambient) * lambert) * depthBrightness
             For i As Integer = 0 To 3
                 face(i) = points(Faces(fi, i))
             Next
