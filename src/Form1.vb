@@ -181,7 +181,7 @@ Public Class Form1
     Private ReadOnly Property MinOrbitRadius As Single
         Get
             ' With BallRadius 200 and CubeSize 100: 200 + max(120, 106.6) = 320.
-            Return settings.BallRadius + Math.Max(settings.BallRadius * BallShine, Reach + 20)
+            Return settings.BallRadius + Math.Max(settings.BallRadius * 0.6F, Reach + 20)
         End Get
     End Property
 
